@@ -65,7 +65,7 @@ Partial Public Class HABCSvc
             HABCLibrary.Utils.profName = ""
             ' The first tick comes after 2 seconds. After that, each tick schedules the next one
             ' itself.
-            Timer1 = New Threading.Timer(AddressOf Timer1_Elapsed, Nothing, 2000, 30000)
+            Timer1 = New Threading.Timer(New TimerCallback(AddressOf Timer1_Elapsed), Nothing, 2000, 30000)
 
         Else
 

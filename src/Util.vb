@@ -13,7 +13,7 @@ Friend NotInheritable Class Util
             ' Only Nothing triggers a read, so an empty value stays cached. A missing key makes
             ' Settings return Nothing, and the Value access then throws.
             If m_serviceName Is Nothing Then
-                Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 m_serviceName = config.AppSettings.Settings("ServiceName").Value
             End If
 
@@ -25,7 +25,7 @@ Friend NotInheritable Class Util
     Public Shared ReadOnly Property DisplayName() As String
         Get
             If m_displayName Is Nothing Then
-                Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 m_displayName = config.AppSettings.Settings("DisplayName").Value
             End If
 
@@ -37,7 +37,7 @@ Friend NotInheritable Class Util
     Public Shared ReadOnly Property EventLogFile() As String
         Get
             If m_eventLogFile Is Nothing Then
-                Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 m_eventLogFile = config.AppSettings.Settings("EventLogFile").Value
             End If
 
@@ -51,7 +51,7 @@ Friend NotInheritable Class Util
             ' Zero also marks the count as not loaded, so a stored count of 0 is read from the
             ' file again on every get.
             If m_eventCount = 0 Then
-                Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 ' CInt throws if the stored text is not a valid integer.
                 m_eventCount = CInt(config.AppSettings.Settings("EventCount").Value)
             End If
@@ -61,7 +61,7 @@ Friend NotInheritable Class Util
         Set
             ' Later gets return this value without reading the file, unless it is 0.
             m_eventCount = Value
-            Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+            Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
             config.AppSettings.Settings("EventCount").Value = CStr(m_eventCount)
         End Set
     End Property
@@ -70,7 +70,7 @@ Friend NotInheritable Class Util
     Public Shared ReadOnly Property SQLServer() As String
         Get
             If m_sqlServer Is Nothing Then
-                Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 m_sqlServer = config.AppSettings.Settings("SQLServer").Value
             End If
 
@@ -82,7 +82,7 @@ Friend NotInheritable Class Util
     Public Shared ReadOnly Property SQLDB() As String
         Get
             If m_sqlDB Is Nothing Then
-                Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 m_sqlDB = config.AppSettings.Settings("SQLDB").Value
             End If
 
@@ -94,7 +94,7 @@ Friend NotInheritable Class Util
     Public Shared ReadOnly Property SQLLogin() As String
         Get
             If m_sqllogin Is Nothing Then
-                Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 ' The key is Login, not the property name.
                 m_sqllogin = config.AppSettings.Settings("Login").Value
             End If
@@ -107,7 +107,7 @@ Friend NotInheritable Class Util
     Public Shared ReadOnly Property SQLPass() As String
         Get
             If m_sqlpass Is Nothing Then
-                Dim config As Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
+                Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
                 ' The key is Passw, not the property name.
                 m_sqlpass = config.AppSettings.Settings("Passw").Value
             End If
