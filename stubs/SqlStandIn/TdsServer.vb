@@ -259,8 +259,9 @@ Public Class TdsServer
         w.Write(CByte(&H81))
         w.Write(CUShort(reader.FieldCount))
         For n As Integer = 0 To reader.FieldCount - 1
+            Dim column As Integer = n
             Dim typeName As String = reader.GetDataTypeName(n)
-            Dim sample As Object = rows.Select(Function(row) row(n)).FirstOrDefault(Function(v) v IsNot Nothing AndAlso Not IsDBNull(v))
+            Dim sample As Object = rows.Select(Function(row) row(column)).FirstOrDefault(Function(v) v IsNot Nothing AndAlso Not IsDBNull(v))
             If String.IsNullOrEmpty(typeName) AndAlso sample IsNot Nothing Then typeName = sample.GetType().Name
             kinds(n) = KindOf(typeName.ToUpperInvariant)
 
