@@ -120,10 +120,15 @@ Public MustInherit Class ServiceTest
         End Using
     End Function
 
+    ''' <summary>The file of a table of the Business Central stand-in.</summary>
+    Protected Shared Function BCFile(ByVal table As String) As String
+        Return Path.Combine(Utils.BCinstance, Utils.BCcomp, table & ".xml")
+    End Function
+
     ''' <summary>A table of the Business Central stand-in.</summary>
     Protected Shared Function BC(ByVal table As String) As DataTable
         Dim data As New DataSet
-        data.ReadXml(Path.Combine(Utils.BCinstance, Utils.BCcomp, table & ".xml"), XmlReadMode.ReadSchema)
+        data.ReadXml(BCFile(table), XmlReadMode.ReadSchema)
         Return data.Tables(table)
     End Function
 

@@ -27,7 +27,7 @@ Public Class RefreshTests
     <Fact>
     Public Sub FailedRefreshIsLoggedAndTheNextTickGoesOn()
         Invoke("DataRefreshSchedule", False, Nothing)
-        IO.File.Delete(IO.Path.Combine(Utils.BCinstance, Utils.BCcomp, "ITEMLIST.xml"))
+        IO.File.Delete(BCFile("ITEMLIST"))
 
         Invoke("UpdateTable", New TimerInfo With {.tablePos = Tables.FindIndex(Function(t) t.tableName = "ITEMLIST")})
         Assert.Contains("ITEMLIST.xml", Logged())

@@ -32,7 +32,7 @@ Public Class SyncTests
     Public Sub LockHeldElsewhereSendsNothing()
         Dim info As DataTable = BC("COMPANYINFO")
         info.Rows(0)("SYNCUSER") = "OTHER"
-        info.DataSet.WriteXml(IO.Path.Combine(Utils.BCinstance, Utils.BCcomp, "COMPANYINFO.xml"), XmlWriteMode.WriteSchema)
+        info.DataSet.WriteXml(BCFile("COMPANYINFO"), XmlWriteMode.WriteSchema)
 
         Assert.False(CBool(Invoke("NAV_Send")))
         Assert.Equal(0, BC("SALESHEADER").Rows.Count)
