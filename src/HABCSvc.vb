@@ -81,9 +81,13 @@ Partial Public Class HABCSvc
         HABCLibrary.Utils.LogError(HABCLibrary.Utils.myServName & " service stopped.", 4)
 
         ' The timer is stopped before it is disposed, so no new tick is queued while it is being
-        ' torn down.
-        Timer1.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
-        Timer1.Dispose()
+        ' torn down. It is Nothing when the settings were invalid, and it is cleared so that a tick
+        ' that stopped the service does not re-arm it.
+        If Timer1 IsNot Nothing Then
+            Timer1.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+            Timer1.Dispose()
+            Timer1 = Nothing
+        End If
         ' The initialization flag is cleared so the next start loads the BC settings again.
         servStarted = False
         HABCLibrary.Utils.counter = 0
@@ -108,8 +112,9 @@ Partial Public Class HABCSvc
 
         ' The timer is paused for the whole tick so a slow sync or refresh cannot overlap the next
         ' one. The Finally block re-arms it 30 seconds after this tick ends, not 30 seconds after
-        ' it began. An Exit Sub inside the Try still runs the Finally, so a failed start-up
-        ' attempt or an aborted sync is retried on the next tick.
+        ' it began, unless the service stopped during the tick. An Exit Sub inside the Try still
+        ' runs the Finally, so a failed start-up attempt or an aborted sync is retried on the next
+        ' tick.
         Timer1.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
         Try
             myHABCServ.BC_sync = True
@@ -217,7 +222,7 @@ Partial Public Class HABCSvc
             End Using
 
         Finally
-            Timer1.Change(30000, 30000)
+            If Timer1 IsNot Nothing Then Timer1.Change(30000, 30000)
         End Try
 
     End Sub
@@ -897,7 +902,7 @@ Partial Public Class HABCSvc
                         ' ITEMNUM gets a numeric-aware ordering: numeric item numbers first in
                         ' number order, then the rest by text. For example, 2, 10, A1 sort as 2,
                         ' 10, A1 rather than 10, 2, A1. Any other value is stored as it stands.
-                        HABCLibrary.Utils.lineInsSort = "CASE WHEN ISNUMERIC(ITEMNUM) = 1 THEN 0 ELSE 1 END, CASE WHEN ISNUMERIC(ITEMNUM) = 1 THEN CAST(ITEMNUM AS INT) ELSE 0 END, ITEMNUM"
+                        HABCLibrary.Utils.lineInsSort = "CASE WHEN ISNUMERIC(ITEMNUM) = 1 THEN 0 ELSE 1 END, CASE WHEN ISNUMERIC(ITEMNUM) = 1 THEN CAST(ITEMNUM AS FLOAT) ELSE 0 END, ITEMNUM"
                     Else
                         HABCLibrary.Utils.lineInsSort = MyData.Tables(0).Rows(0).Item("LINEINSERTSORT")
                     End If
@@ -949,6 +954,8 @@ Partial Public Class HABCSvc
         Catch ex As Exception
             HABCLibrary.Utils.LogError("Error loading BC WebService Settings." & ex.Message)
             Return False
+        Finally
+            SQLConn.Dispose()
         End Try
 
     End Function

@@ -63,6 +63,7 @@ Friend NotInheritable Class Util
             m_eventCount = Value
             Dim config As System.Configuration.Configuration = ConfigurationManager.OpenExeConfiguration(System.Reflection.Assembly.GetExecutingAssembly().Location)
             config.AppSettings.Settings("EventCount").Value = CStr(m_eventCount)
+            config.Save()
         End Set
     End Property
 

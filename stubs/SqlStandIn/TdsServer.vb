@@ -1,7 +1,8 @@
 ' Stand-in for SQL Server, which cannot run here: a small TDS 7.4 listener on 127.0.0.1 that Mono's
 ' System.Data.SqlClient connects to. It accepts one login and password, keeps each catalog as one
 ' SQLite file in its data folder, and runs SQL batches and sp_executesql calls on it through
-' Mono.Data.Sqlite, adding the T-SQL function ISNUMERIC that SQLite lacks.
+' Mono.Data.Sqlite, adding the T-SQL function ISNUMERIC that SQLite lacks and T-SQL's CAST of a
+' column AS INT, which fails on text that is not a whole number rather than cutting it short.
 '   mono SqlStandIn.exe <port> <data folder> <login> <password> [<catalog> <script.sql>...]
 ' runs the scripts on the catalog, then serves until it is killed.
 Imports System.Globalization
@@ -24,6 +25,7 @@ Public Class TdsServer
 
     Shared Sub New()
         SqliteFunction.RegisterFunction(GetType(IsNumericFunction))
+        SqliteFunction.RegisterFunction(GetType(CastIntFunction))
     End Sub
 
     Public Sub New(ByVal port As Integer, ByVal folder As String, ByVal login As String, ByVal password As String)
@@ -207,7 +209,7 @@ Public Class TdsServer
             Dim resultSets As New MemoryStream
             Dim w As New BinaryWriter(resultSets)
 
-            Using cmd As New SqliteCommand(sql, db)
+            Using cmd As New SqliteCommand(RegularExpressions.Regex.Replace(sql, "\bCAST\((\w+) AS INT\)", "CASTINT($1)", RegularExpressions.RegexOptions.IgnoreCase), db)
                 For Each value As KeyValuePair(Of String, Object) In values
                     cmd.Parameters.Add(New SqliteParameter(value.Key, value.Value))
                 Next
@@ -410,5 +412,21 @@ Public Class IsNumericFunction
 
     Public Overrides Function Invoke(ByVal args() As Object) As Object
         Return If(Double.TryParse(Convert.ToString(args(0), CultureInfo.InvariantCulture), NumberStyles.Any, CultureInfo.InvariantCulture, Nothing), 1, 0)
+    End Function
+End Class
+
+''' <summary>
+''' T-SQL's CAST(column AS INT): text that is not a whole number in Int32's range fails the
+''' statement, as SQL Server's conversion error does.
+''' </summary>
+<SqliteFunction(Name:="CASTINT", Arguments:=1, FuncType:=FunctionType.Scalar)>
+Public Class CastIntFunction
+    Inherits SqliteFunction
+
+    Public Overrides Function Invoke(ByVal args() As Object) As Object
+        Dim value As Integer
+        If args(0) Is DBNull.Value Then Return args(0)
+        If Integer.TryParse(Convert.ToString(args(0), CultureInfo.InvariantCulture).Trim(), NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, value) Then Return value
+        Return New InvalidCastException("Conversion failed when converting the value '" & Convert.ToString(args(0), CultureInfo.InvariantCulture) & "' to data type int.")
     End Function
 End Class

@@ -15,7 +15,7 @@ Public Class InitializeTests
         Assert.Equal("100", Utils.line_inc)
         Assert.True(Utils.incLineDisc)
         Assert.Equal(New Object() {"SO", " INV"}, Utils.doctypePDAnum.ToArray)
-        Assert.Equal("CASE WHEN ISNUMERIC(ITEMNUM) = 1 THEN 0 ELSE 1 END, CASE WHEN ISNUMERIC(ITEMNUM) = 1 THEN CAST(ITEMNUM AS INT) ELSE 0 END, ITEMNUM", Utils.lineInsSort)
+        Assert.Equal("CASE WHEN ISNUMERIC(ITEMNUM) = 1 THEN 0 ELSE 1 END, CASE WHEN ISNUMERIC(ITEMNUM) = 1 THEN CAST(ITEMNUM AS FLOAT) ELSE 0 END, ITEMNUM", Utils.lineInsSort)
     End Sub
 
     <Fact>
@@ -30,6 +30,11 @@ Public Class InitializeTests
         Tick()
         Assert.Contains("Could not connect to HA database.", Logged())
         Assert.Equal(2, Utils.counter)
+
+        Utils.counter = 10
+        Tick()
+        Assert.Contains("Unable to connect to IxriZo SQL server. Please verify connection settings.", Logged())
+        Assert.Contains("HABC_IXRIZO service stopped.", Logged())
     End Sub
 
 End Class

@@ -1,3 +1,4 @@
+Imports System.Configuration
 Imports System.ServiceProcess
 Imports System.Threading
 
@@ -53,6 +54,9 @@ Public Class StartStopTests
         Assert.Contains("Invalid config file. Missing server", Logged())
         Assert.Equal(99, svc.ExitCode)
         Assert.Null(Timer1)
+
+        Invoke("OnStop")
+        Assert.Contains("HABC_IXRIZO service stopped.", Logged())
     End Sub
 
     <Fact>
@@ -62,13 +66,24 @@ Public Class StartStopTests
                                                                                               End Sub), .reloadTimer = New Timer(Sub(state)
                                                                                                                                  End Sub)}
         Tables.Add(table)
+        Dim main As Timer = Timer1
 
         Invoke("OnStop")
 
         Assert.Contains("HABC_IXRIZO service stopped.", Logged())
-        For Each stopped As Timer In {Timer1, table.schdTimer, table.reloadTimer}
+        For Each stopped As Timer In {main, table.schdTimer, table.reloadTimer}
             Assert.Throws(Of ObjectDisposedException)(Function() stopped.Change(1000, 1000))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub EventCountIsSavedToTheConfig()
+        Util.EventCount = 7
+        Try
+            Assert.Equal("7", ConfigurationManager.OpenExeConfiguration(GetType(Util).Assembly.Location).AppSettings.Settings("EventCount").Value)
+        Finally
+            Util.EventCount = 0
+        End Try
     End Sub
 
 End Class

@@ -17,6 +17,7 @@ Public Class SyncTests
     Public Sub SendInsertsTheWaitingDocumentsAndFreesTheLock()
         Query("INSERT INTO DOCHEADER (DOCNUM, DOCTYPE, CUSTNUM, SENT) VALUES (@p0, @p1, @p2, @p3)", "SO1002", "SO", "C200", 0)
         Query("INSERT INTO DOCLINES (DOCNUM, LINENUM, ITEMNUM, QTY) VALUES (@p0, @p1, @p2, @p3)", "SO1002", 1, "1100", 4)
+        Query("INSERT INTO DOCLINES (DOCNUM, LINENUM, ITEMNUM, QTY) VALUES (@p0, @p1, @p2, @p3)", "SO1002", 2, "2.5", 1)
 
         Assert.True(CBool(Invoke("NAV_Send")))
 
@@ -24,6 +25,7 @@ Public Class SyncTests
         Dim lines = BC("SALESLINE").Select("DOCNUM = 'SO1001'")
         Assert.Equal({"2", "10", "A1"}, lines.Select(Function(r) r("ITEMNUM").ToString))
         Assert.Equal({100, 200, 300}, lines.Select(Function(r) CInt(r("LINENO"))))
+        Assert.Equal({"2.5", "1100"}, BC("SALESLINE").Select("DOCNUM = 'SO1002'").Select(Function(r) r("ITEMNUM").ToString))
         Assert.Equal("True,True", Query("SELECT SENT FROM DOCHEADER ORDER BY DOCNUM"))
         Assert.Equal("", BC("COMPANYINFO").Rows(0)("SYNCUSER").ToString)
     End Sub
