@@ -57,7 +57,7 @@ Partial Public Class HABCSvc
         ' sync ever runs.
         If ReadAppConfig() Then
 
-            HABCLibrary.Utils.LogError(HABCLibrary.Utils.myServName & " service started.", 4)
+            HABCLibrary.Utils.LogError(HABCLibrary.Utils.myServName & " service started.", EventLogEntryType.Information)
 
             ' counter and profName are shared library fields that outlive a stop. They are reset
             ' so a restart in the same process gets a fresh set of start-up attempts.
@@ -78,7 +78,7 @@ Partial Public Class HABCSvc
 
     Protected Overrides Sub OnStop()
 
-        HABCLibrary.Utils.LogError(HABCLibrary.Utils.myServName & " service stopped.", 4)
+        HABCLibrary.Utils.LogError(HABCLibrary.Utils.myServName & " service stopped.", EventLogEntryType.Information)
 
         ' The timer is stopped before it is disposed, so no new tick is queued while it is being
         ' torn down. It is Nothing when the settings were invalid, and it is cleared so that a tick
@@ -121,7 +121,7 @@ Partial Public Class HABCSvc
 
             If Not servStarted Then
 
-                HABCLibrary.Utils.LogError("Initializing web service connections", 4)
+                HABCLibrary.Utils.LogError("Initializing web service connections", EventLogEntryType.Information)
                 ' Start-up gets ten tries. The counter only grows on a failed attempt, and ticks
                 ' are about 30 seconds apart, so the eleventh tick stops the service roughly 2 +
                 ' 10 × 30 = 302 seconds after start, plus the time each attempt takes.
@@ -135,7 +135,7 @@ Partial Public Class HABCSvc
                     Else
 
                         servStarted = True
-                        If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("Web Service initialized", 4)
+                        If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("Web Service initialized", EventLogEntryType.Information)
 
                     End If
 
@@ -179,7 +179,7 @@ Partial Public Class HABCSvc
                             ' set.
                             If Results.Read AndAlso Results("ALLOWERP") Then
 
-                                If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("Pending sync found", 4)
+                                If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("Pending sync found", EventLogEntryType.Information)
 
                                 Try
                                     ' The volume serial of drive C is read through WMI and handed
@@ -190,7 +190,7 @@ Partial Public Class HABCSvc
                                     Dim vDiskID As String = driveC("VolumeSerialNumber").ToString
 
                                     If Not myHABCServ.ValidateData(vDiskID, SQLConn) Then
-                                        HABCLibrary.Utils.LogError("System could not be properly validated. Sync aborted.", 4)
+                                        HABCLibrary.Utils.LogError("System could not be properly validated. Sync aborted.", EventLogEntryType.Information)
                                         Exit Sub
                                     End If
 
@@ -334,7 +334,7 @@ Partial Public Class HABCSvc
         ' tablePos indexes the shared schdTables list, so entries must keep their positions while
         ' their timers are alive. Removing or reordering entries would point a running timer at
         ' another table.
-        If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("updating table " & schdTables(info.tablePos).tableName, 4)
+        If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("updating table " & schdTables(info.tablePos).tableName, EventLogEntryType.Information)
 
         Try
 
@@ -770,7 +770,7 @@ Partial Public Class HABCSvc
             ' the users' SYNCWS flags set for the next tick.
             If Not myHABCServ.CompanyLock(True) Then Return False
 
-            If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("Starting the sync process.", 4)
+            If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("Starting the sync process.", EventLogEntryType.Information)
 
             myHABCServ.InsertDocs()
 
@@ -784,7 +784,7 @@ Partial Public Class HABCSvc
 
                 End If
             Catch
-                If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("CompanyInformationvel web service in BC cleared SyncUser before finishing.", 4)
+                If HABCLibrary.Utils.verbose Then HABCLibrary.Utils.LogError("CompanyInformationvel web service in BC cleared SyncUser before finishing.", EventLogEntryType.Information)
             End Try
 
             ' True is returned once InsertDocs finished without throwing, whether or not the lock

@@ -29,11 +29,10 @@ Public Class Utils
     Public Shared lineInsSort As String
 
     ''' <summary>
-    ''' Writes an entry through the source myServName_Source; entryType is an EventLogEntryType value
-    ''' (4 Information), Error when left out.
+    ''' Writes an entry of the given type through the source myServName_Source, Error when left out.
     ''' </summary>
-    Public Shared Sub LogError(ByVal message As String, Optional ByVal entryType As Integer = 1)
-        EventLog.WriteEntry(myServName & "_Source", message, CType(entryType, EventLogEntryType))
+    Public Shared Sub LogError(ByVal message As String, Optional ByVal entryType As EventLogEntryType = EventLogEntryType.Error)
+        EventLog.WriteEntry(myServName & "_Source", message, entryType)
     End Sub
 
     ''' <summary>
