@@ -809,7 +809,6 @@ Partial Public Class HABCSvc
 
         Try
             Dim MyData As New DataSet
-            MyData.Clear()
 
             ' This reads the company-wide BC settings row, the one with an empty or NULL USERNAME,
             ' together with the shared SYSSETUP values. Only the first row returned is used.

@@ -5,8 +5,6 @@ Imports System.Configuration
 ''' field, so file edits take effect only after the process restarts.
 ''' </summary>
 Friend NotInheritable Class Util
-    Public Sub New()
-    End Sub
     Private Shared m_serviceName As String = Nothing
     Public Shared ReadOnly Property ServiceName() As String
         Get
